@@ -419,8 +419,9 @@ Public Class Form1
         ' Scale grid size by level
         gridCols = 10 + (currentLevel - 1) * GRID_INCREASE
         gridRows = 10 + (currentLevel - 1) * GRID_INCREASE
-        ' At level 5 the grid is 18x18 cells, which makes the panel 866 pixels square including
-        ' the 2-pixel border allowance.
+        ' Squares are 48 pixels, or smaller where the grid would reach past the bottom of the form.
+        ' The panel is that many squares plus a 2-pixel border allowance.
+        cellSize = Math.Min(48, (Me.ClientSize.Height - pnlSandbox.Margin.Top - 2) \ gridRows)
         pnlSandbox.Size = New Size(gridCols * cellSize + 2, gridRows * cellSize + 2)
 
         ' Set treasure count per difficulty
@@ -464,8 +465,8 @@ Public Class Form1
         ' A new dig or a difficulty change calls this with keepScore False. That wipes the score
         ' but stays on the current level.
         If Not keepScore Then totalScore = 0
-        ' Every level gets 25 strokes, regardless of grid size or treasure count.
-        brushStrokes = 25
+        ' Every level gets five strokes more than its treasures, and at least 25.
+        brushStrokes = Math.Max(25, treasureCount + 5)
 
         lblFound.Text = $"💎 Found: {foundCount} / {treasureCount}"
         lblScore.Text = $"🏆 Score: {totalScore}"
@@ -509,7 +510,7 @@ Public Class Form1
 
         foundCount = 0
         totalScore = 0
-        brushStrokes = 25 ' Reset strokes per level
+        brushStrokes = Math.Max(25, treasureCount + 5) ' Reset strokes per level
         lblFound.Text = $"💎 Found: {foundCount} / {treasureCount}"
         lblScore.Text = $"🏆 Score: {totalScore}"
         lblEnergy.Text = $"🖌️ Strokes: {brushStrokes}"
@@ -649,6 +650,9 @@ Public Class Form1
             ' Only the Minutes and Seconds parts are shown. A run of 1 h 5 min 3 s reads 05:03.
             Dim elapsed = Date.Now - startTime
             digLog.Add($"Level {currentLevel} complete! Time: {elapsed.Minutes:00}:{elapsed.Seconds:00} | Total Score: {totalScore} | Bonus: {energyBonus}")
+            ' InitializeGame below clears digLog, so this level's lines are put back after it for
+            ' Save Log.
+            Dim finishedLog = digLog.ToList()
 
             ' Check if this was the final level
             If currentLevel < MAX_LEVEL Then
@@ -658,25 +662,22 @@ Public Class Form1
                                 $"Total Score: {totalScore}",
                                 "Level Complete")
 
-                ' This is saved before currentLevel is incremented. The file therefore holds the
-                ' level just finished together with a score that already includes it, and loading
-                ' resumes at that finished level.
-                SaveProgress()
                 currentLevel += 1
-                ' InitializeGame clears digLog, so the completion line added above is removed
-                ' before it can be exported. An export only ever holds entries since the last
-                ' InitializeGame.
+                ' This is saved after currentLevel is incremented, so loading resumes at the next
+                ' level with the score so far.
+                SaveProgress()
                 InitializeGame(keepScore:=True) ' Start next level, keep total score
             Else
                 MessageBox.Show($"🏆 Congratulations! You completed all {MAX_LEVEL} levels!" & vbCrLf &
                                 $"Final Score: {totalScore}",
                                 "Adventure Complete")
-                ' The file keeps MAX_LEVEL and the final score. The running game, by contrast,
-                ' goes back to level 1 with score 0 below, because keepScore defaults to False.
-                SaveProgress()
+                ' The game goes back to level 1 with score 0, because keepScore defaults to False.
+                ' The file is saved after that, so loading resumes there too.
                 currentLevel = 1
                 InitializeGame() ' restart from level 1
+                SaveProgress()
             End If
+            digLog.AddRange(finishedLog)
         End If
 
     End Sub
@@ -719,8 +720,13 @@ Public Class Form1
             If dlg.ShowDialog = DialogResult.OK Then
                 ' WriteAllLines replaces any existing file. SaveFileDialog asks before overwriting
                 ' by default.
-                File.WriteAllLines(dlg.FileName, digLog)
-                MessageBox.Show("Log saved!", "Saved", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Try
+                    File.WriteAllLines(dlg.FileName, digLog)
+                    MessageBox.Show("Log saved!", "Saved", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Catch ex As Exception
+                    ' A read-only or locked file cannot be written.
+                    MessageBox.Show($"Could not save the log: {ex.Message}", "Save Log", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End Try
             End If
         End Using
     End Sub

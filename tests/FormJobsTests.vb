@@ -53,8 +53,10 @@ Public Class FormJobsTests
         Open(save)
         Assert.EndsWith($"Level {level}", form.Text)
         Assert.EndsWith($"Score: {score}", Text("lblScore"))
-        Dim side = (10 + (level - 1) * 2) * 48 + 2
-        Assert.Equal(New Size(side, side), CType(Field("pnlSandbox"), Control).Size)
+        Assert.Equal(10 + (level - 1) * 2, CType(Field("treasures"), Array).GetLength(1))
+        ' Every row of the sand panel lies inside the window, where it can be clicked.
+        Dim panel = CType(Field("pnlSandbox"), Control)
+        Assert.True(form.ClientRectangle.Contains(form.RectangleToClient(panel.RectangleToScreen(panel.ClientRectangle))))
         Assert.EndsWith($"Found: 0 / {treasureTotal}", Text("lblFound"))
         Assert.Equal(message, messages.SingleOrDefault())
     End Sub
@@ -106,21 +108,17 @@ Public Class FormJobsTests
         Assert.Contains("Level 1 complete!", messages.Single())
         Assert.EndsWith("Level 2", form.Text)
         Assert.EndsWith($"Score: {score}", Text("lblScore"))
-        Assert.Equal($"{{""Level"":1,""Score"":{score}}}", File.ReadAllText(saveFile))
+        Assert.Equal($"{{""Level"":2,""Score"":{score}}}", File.ReadAllText(saveFile))
     End Sub
 
     <Fact>
     Public Sub CompleteALevel_AfterLevel5_StartsOverAtLevel1()
         Open("{""Level"":5,""Score"":0}")
-        ' 25 strokes cannot uncover the 135 treasures of level 5, so the test grants more.
-        GetType(Form1).GetField("brushStrokes", Hidden).SetValue(form, 1000)
-        Dim treasures = Squares(True)
-        Dim score = treasures.Sum(AddressOf Points) + (1000 - treasures.Count) * 5
-        treasures.ForEach(AddressOf Dig)
+        Squares(True).ForEach(AddressOf Dig)
         Assert.Contains("Congratulations! You completed all 5 levels!", messages.Single())
         Assert.EndsWith("Level 1", form.Text)
         Assert.EndsWith("Score: 0", Text("lblScore"))
-        Assert.Equal($"{{""Level"":5,""Score"":{score}}}", File.ReadAllText(saveFile))
+        Assert.Equal("{""Level"":1,""Score"":0}", File.ReadAllText(saveFile))
     End Sub
 
     <Fact>
@@ -132,7 +130,7 @@ Public Class FormJobsTests
         Click("btnHint")
         Assert.EndsWith("Level 2", form.Text)
         Assert.EndsWith("Score: 0", Text("lblScore"))
-        Assert.EndsWith("Strokes: 25", Text("lblEnergy"))
+        Assert.EndsWith("Strokes: 40", Text("lblEnergy"))
         Assert.Contains("nearest hidden treasure", messages(3))
     End Sub
 
@@ -242,8 +240,9 @@ Public Class FormJobsTests
 
     ''' <summary>A left click in the middle of a square of the sand panel.</summary>
     Private Sub Dig(square As Point)
+        Dim side = CInt(Field("cellSize"))
         GetType(Control).GetMethod("OnMouseClick", Hidden).Invoke(Field("pnlSandbox"),
-            {New MouseEventArgs(MouseButtons.Left, 1, square.X * 48 + 24, square.Y * 48 + 24, 0)})
+            {New MouseEventArgs(MouseButtons.Left, 1, square.X * side + side \ 2, square.Y * side + side \ 2, 0)})
     End Sub
 
     Private Function Points(square As Point) As Integer
