@@ -58,7 +58,7 @@ Public Class Form1
     ' Sounds
     Private sndBrush, sndFound, sndComplete As SoundPlayer
 
-    ' Random treasure possibilies (set up in code)
+    ' Random treasure possibilities (set up in code)
     Private allTreasures As List(Of TreasureInfo)
 
     ''' <summary>
