@@ -815,11 +815,7 @@ Public Class Form1
         Dim rnd As New Random()
         Dim target = hiddenTreasures(rnd.Next(hiddenTreasures.Count))
         ' Approximate quadrant
-        Dim quadrant As String = ""
-        quadrant &= If(target.Item2 < gridRows / 2, "north", "south")
-        quadrant &= "-"
-        quadrant &= If(target.Item1 < gridCols / 2, "west", "east")
-        quadrant = quadrant.Replace("-", " ")
+        Dim quadrant As String = If(target.Item2 < gridRows / 2, "north", "south") & " " & If(target.Item1 < gridCols / 2, "west", "east")
 
         MessageBox.Show($"A hidden treasure lies to the {quadrant} quadrant!", "Hint", MessageBoxButtons.OK, MessageBoxIcon.Information)
         hintsUsed += 1
